@@ -234,7 +234,7 @@ Partial Public Class FSXSave_Form
         Dim CurrentSaves As New ArrayList
 
         ' Get current saves
-        For Each fi As FileInfo In FSXFolder.GetFiles
+        For Each fi As FileInfo In FSXFolder.GetFiles.OrderBy(Function(f) f.Name, StringComparer.Ordinal)
 
             ' This tests the full path, not just the file name.
             If fi.FullName.Contains("FSXSave") Then
@@ -307,6 +307,24 @@ Partial Public Class FSXSave_Form
 
         closeConnection()
         Me.Close()
+    End Sub
+
+    Private Sub fsx_simconnect_OnRecvSimobjectDataBytype(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_SIMOBJECT_DATA_BYTYPE)
+
+        If data.dwRequestID = DataRequests.Request_1 Then
+            Dim s1 As Struct1 = CType(data.dwData(0), Struct1)
+
+            If s1.onground AndAlso Not SaveWhileOnGround Then
+                WriteLog("Aircraft on the ground - flight not saved")
+            Else
+                ' The date and time in the name sort the saves oldest first for ManageSaves
+                Dim SaveName As String = "FSXSave_" + Now.ToString("yyyyMMdd_HHmmss", CultureInfo.InvariantCulture)
+                Dim Description As String = String.Format(CultureInfo.InvariantCulture, "{0}: lat {1:F4}, lon {2:F4}, altitude {3:F0} ft ({4:F0} ft above ground), {5:F0} knots", s1.title, s1.latitude, s1.longitude, s1.altitude, s1.altaboveground, s1.speed)
+
+                fsx_simconnect.FlightSave(FSXFolder.ToString + "\" + SaveName, "FSXSave " + s1.title, Description, 0)
+                WriteLog("Flight saved: " + SaveName)
+            End If
+        End If
     End Sub
 
 
