@@ -12,6 +12,7 @@ Public Class FSXSave_FormTests
     Private ReadOnly folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Flight Simulator X Files")
     Private ReadOnly logFile As String = Path.Combine(folder, "FSXSave_Log.txt")
     Private ReadOnly sim As Global.Sim.Simulator
+    Private form As Global.FSXSave.FSXSave_Form
 
     Public Sub New()
         ' The settings go to a folder of the tests' own; a user's saves folder is set aside.
@@ -26,7 +27,7 @@ Public Class FSXSave_FormTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         sim.Command("quit")
-        WaitFor(Function() Not Application.OpenForms.Cast(Of Form).Any())
+        If form IsNot Nothing Then WaitFor(Function() form.IsDisposed)
         Directory.Delete(folder, True)
         If Directory.Exists(folder & ".before-tests") Then Directory.Move(folder & ".before-tests", folder)
         If Directory.Exists(settingsRoot) Then Directory.Delete(settingsRoot, True)
@@ -51,19 +52,23 @@ Public Class FSXSave_FormTests
         Return If(File.Exists(logFile), File.ReadAllText(logFile), "")
     End Function
 
+    ' The first save shows that the simulator has had every request sent at the start.
+    Private Function Saved() As Boolean
+        Return WaitFor(Function() Saves().Length > 0)
+    End Function
+
     Private Function Saves() As String()
         Return Directory.GetFiles(folder, "*.FSSAVE").Select(Function(f) Path.GetFileNameWithoutExtension(f)).OrderBy(Function(n) n).ToArray()
     End Function
 
-    Private Function Start() As Global.FSXSave.FSXSave_Form
-        Dim form As Global.FSXSave.FSXSave_Form = Global.FSXSave.My.Forms.FSXSave_Form
+    Private Sub Start()
+        form = Global.FSXSave.My.Forms.FSXSave_Form
         form.Show()
-        Return form
-    End Function
+    End Sub
 
     <Fact>
-    Public Sub Start_ConnectsSubscribesAndStartsTheTimer()
-        Dim form = Start()
+    Public Sub Start_ConnectsAndStartsTheTimer()
+        Start()
 
         Assert.True(WaitFor(Function() Log().Contains("Connected to FSX")))
         Assert.Contains("Connection request sent", Log())
@@ -86,8 +91,8 @@ Public Class FSXSave_FormTests
 
     <Fact>
     Public Sub PauseStopsTheTimerAndUnpauseStartsIt()
-        Dim form = Start()
-        Assert.True(WaitFor(Function() Log().Contains("Connected to FSX")))
+        Start()
+        Assert.True(Saved())
 
         sim.Command("pause")
         Assert.True(WaitFor(Function() Not form.tmrFSXSave.Enabled))
@@ -97,14 +102,15 @@ Public Class FSXSave_FormTests
 
     <Fact>
     Public Sub OptionsMenu_OkKeepsTheNewValuesAndSetsTheTimer()
+        Start()
+        Assert.True(Saved())
         Settings.SaveInterval = 300000
-        Dim form = Start()
-        Assert.True(WaitFor(Function() Log().Contains("Connected to FSX")))
+        Dim shown As Decimal
         Dim clickOk As New Timer With {.Interval = 100}
         AddHandler clickOk.Tick,
             Sub()
                 For Each dialog As Global.FSXSave.Options In Application.OpenForms.OfType(Of Global.FSXSave.Options)().ToArray()
-                    Assert.Equal(5D, dialog.nudSaveInterval.Value)
+                    shown = dialog.nudSaveInterval.Value
                     dialog.chkSaveWhileOnGround.Checked = True
                     dialog.nudSaveInterval.Value = 7
                     dialog.nudMaxNumberOfSaves.Value = 4
@@ -118,6 +124,7 @@ Public Class FSXSave_FormTests
         clickOk.Dispose()
 
         Assert.True(closed)
+        Assert.Equal(5D, shown)
         Assert.Equal(420000, form.tmrFSXSave.Interval)
         Settings.Reload()
         Assert.Equal({420000, 4}, {Settings.SaveInterval, Settings.MaximumNumberOfSaves})
@@ -142,13 +149,13 @@ Public Class FSXSave_FormTests
         Settings.LoggingEnabled = False
         Start()
 
-        Assert.True(WaitFor(Function() Saves().Length = 1))
+        Assert.True(Saved())
         Assert.False(File.Exists(logFile))
     End Sub
 
     <Fact>
     Public Sub SimulatorQuit_ClosesTheConnectionAndTheForm()
-        Dim form = Start()
+        Start()
         Assert.True(WaitFor(Function() Log().Contains("Connected to FSX")))
 
         sim.Command("quit")
@@ -180,14 +187,13 @@ Public Class FSXSave_FormTests
         Start()
 
         Assert.True(WaitFor(Function() Saves().Length = 4 AndAlso Not Saves()(0).EndsWith("3_000000")))
-        sim.Command("pause")
         Assert.Equal({"FSXSave_20200104_000000", "FSXSave_20200105_000000", "FSXSave_20200106_000000"}, Saves().Take(3))
         Assert.Equal(13, Directory.GetFiles(folder).Length)
     End Sub
 
     <Fact>
     Public Sub Properties_TurnAwayAnIntervalOrSaveCountOutOfRange()
-        Dim form = Start()
+        Start()
 
         form.SaveInterval = 120
         form.MaxNumberOfSaves = 30
@@ -201,7 +207,7 @@ Public Class FSXSave_FormTests
     <Fact>
     Public Sub NoSimulator_LogsFailedToConnectAndCloses()
         Environment.SetEnvironmentVariable("SIMCONNECT_PORT", "1")
-        Dim form = Start()
+        Start()
 
         Assert.True(WaitFor(Function() form.IsDisposed))
         Assert.Contains("Failed to Connect", Log())
