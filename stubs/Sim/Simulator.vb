@@ -109,8 +109,9 @@ Public Class Simulator
         SyncLock Me
             Select Case word
                 Case "set"
-                    If rest.IndexOf("="c) > 0 Then
-                        variables(rest.Substring(0, rest.IndexOf("="c)).Trim()) = rest.Substring(rest.IndexOf("="c) + 1).Trim()
+                    Dim equals As Integer = rest.IndexOf("="c)
+                    If equals > 0 Then
+                        variables(rest.Substring(0, equals).Trim()) = rest.Substring(equals + 1).Trim()
                         Return True
                     End If
                 Case "pause", "unpause"

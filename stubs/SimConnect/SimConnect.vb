@@ -82,13 +82,13 @@ Public Class SimConnect
     ' Queues each message of the simulator and posts the user message to the window, on its own thread.
     Private Sub Listen(ByVal reader As Object)
         Try
+            Dim target As Control = Control.FromHandle(window)
+            Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic)
             Dim line As String = CType(reader, StreamReader).ReadLine()
             While line IsNot Nothing
                 SyncLock received
                     received.Enqueue(line.Split(CChar(vbTab)))
                 End SyncLock
-                Dim target As Control = Control.FromHandle(window)
-                Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic)
                 target.BeginInvoke(New MethodInvoker(Sub() wndProc.Invoke(target, New Object() {Message.Create(window, userMessage, IntPtr.Zero, IntPtr.Zero)})))
                 line = CType(reader, StreamReader).ReadLine()
             End While
