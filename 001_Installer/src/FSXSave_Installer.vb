@@ -27,7 +27,10 @@ Public Class FSXSave_Installer
         Get
             'return directory of FSX Install
             regkey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\microsoft games\flight simulator\10.0", False)
-            Return CStr(regkey.GetValue("SetupPath"))
+            If regkey Is Nothing Then Throw New InstallException("Flight Simulator X was not found in the registry, so FSXSave cannot be added to it.")
+            Using regkey
+                Return CStr(regkey.GetValue("SetupPath"))
+            End Using
         End Get
     End Property
 
@@ -99,7 +102,7 @@ Public Class FSXSave_Installer
                 End Try
 
                 'Define the xml format of the FSXSave addition
-                Dim sNewXmlEntry As String = "<Launch.Addon>" & Environment.NewLine & "    <Disabled>False</Disabled>" & Environment.NewLine & "    <ManualLoad>False</ManualLoad>" & Environment.NewLine & "    <Name>FSXSave</Name>" & Environment.NewLine & "    <Path>" & FSXSave_path & "</Path>" & Environment.NewLine & "    <CommandLine />" & Environment.NewLine & "    <NewConsole>True</NewConsole>" & Environment.NewLine & "  </Launch.Addon>"
+                Dim sNewXmlEntry As String = "<Launch.Addon>" & Environment.NewLine & "    <Disabled>False</Disabled>" & Environment.NewLine & "    <ManualLoad>False</ManualLoad>" & Environment.NewLine & "    <Name>FSXSave</Name>" & Environment.NewLine & "    <Path>" & System.Security.SecurityElement.Escape(FSXSave_path) & "</Path>" & Environment.NewLine & "    <CommandLine />" & Environment.NewLine & "    <NewConsole>True</NewConsole>" & Environment.NewLine & "  </Launch.Addon>"
 
                 'Load EXE.xml into memory and strip out any previously installed reference to FSXSave
                 Dim xmlExecFSX_Doc As New XmlDocument
@@ -114,7 +117,7 @@ Public Class FSXSave_Installer
                 ' A Launch.Addon is dropped when any of its child elements has text exactly equal
                 ' to "FSXSave", compared case-sensitively, so reinstalling does not leave two
                 ' entries.
-                For Each Node In xRoot.ChildNodes
+                For Each Node In xRoot.ChildNodes.Cast(Of XmlNode).ToList()
                     If Node.Name.Equals("Launch.Addon") Then
                         For Each SubNode As XmlNode In Node.ChildNodes
                             If SubNode.InnerText.Equals("FSXSave") Then
@@ -221,7 +224,7 @@ Public Class FSXSave_Installer
                 'Removing previous references
                 Dim Node As XmlNode
                 Dim xRoot As XmlNode = xmlExecFSX_Doc.DocumentElement
-                For Each Node In xRoot.ChildNodes
+                For Each Node In xRoot.ChildNodes.Cast(Of XmlNode).ToList()
                     If Node.Name.Equals("Launch.Addon") Then
                         For Each SubNode As XmlNode In Node.ChildNodes
                             If SubNode.InnerText.Equals("FSXSave") Then

@@ -59,6 +59,25 @@ Public Class FSXSave_InstallerTests
     End Sub
 
     <Fact>
+    Public Sub Install_WithoutTheSimulatorInTheRegistryFailsWithAnInstallException()
+        ' Mono reads MONO_REGISTRY_PATH once in each application domain, so this install runs in a new one that sees an empty registry.
+        Dim before As String = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Directory.CreateDirectory(Path.Combine(userRoot, "registry")).FullName)
+        Dim domain As AppDomain = AppDomain.CreateDomain("NoSimulator", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Assert.Throws(Of System.Configuration.Install.InstallException)(Sub() domain.DoCallBack(AddressOf Install))
+        Finally
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", before)
+            AppDomain.Unload(domain)
+        End Try
+        Assert.False(File.Exists(Path.Combine(userFSX, "EXE.xml")))
+    End Sub
+
+    Private Shared Sub Install()
+        Call New Global.Installer.FSXSave_Installer().Install(New Hashtable)
+    End Sub
+
+    <Fact>
     Public Sub Uninstall_RemovesTheEntryKeepsOthersAndWritesItsOwnBackup()
         WriteExeXml(userFSX, "Other", "FSXSave", "Third")
         Dim before As String = File.ReadAllText(Path.Combine(userFSX, "EXE.xml"))
