@@ -187,21 +187,19 @@ Partial Public Class FSXSave_Form
 
             sr.Close()
 
-            If LogEntries.Count > 0 Then
-                ' The file is recreated and the kept lines are appended to the empty file.
-                log.Delete()
-                log.Create().Dispose()
+            ' The file is recreated and the kept lines are appended to the empty file.
+            log.Delete()
+            log.Create().Dispose()
 
-                fsxsw = New StreamWriter(log.FullName.ToString, True)
+            fsxsw = New StreamWriter(log.FullName.ToString, True)
 
-                ' Update log
-                For Each line As String In LogEntries
-                    If line.Length > 0 Then fsxsw.WriteLine(line)
-                Next
+            ' Update log
+            For Each line As String In LogEntries
+                If line.Length > 0 Then fsxsw.WriteLine(line)
+            Next
 
-                fsxsw.Close()
-                fsxsw.Dispose()
-            End If
+            fsxsw.Close()
+            fsxsw.Dispose()
         End If
 
     End Sub
