@@ -41,7 +41,7 @@ Public Class FSXSave_InstallerTests
 
     <Fact>
     Public Sub Install_WritesNewExeXmlWithTheEntryForUserAndAllUsers()
-        Call New Global.Installer.FSXSave_Installer().Install(New Hashtable)
+        Install()
 
         Assert.Equal({"FSXSave=" & Entry}, Addons(Path.Combine(userFSX, "EXE.xml")))
         Assert.Equal({"FSXSave=" & Entry}, Addons(Path.Combine(commonFSX, "EXE.xml")))
@@ -52,7 +52,7 @@ Public Class FSXSave_InstallerTests
         WriteExeXml(userFSX, "Other", "FSXSave", "Third")
         Dim before As String = File.ReadAllText(Path.Combine(userFSX, "EXE.xml"))
 
-        Call New Global.Installer.FSXSave_Installer().Install(New Hashtable)
+        Install()
 
         Assert.Equal(before, File.ReadAllText(Path.Combine(userFSX, "FSXSave_Install_Backup_EXE.xml")))
         Assert.Equal({"Other=Other.exe", "Third=Third.exe", "FSXSave=" & Entry}, Addons(Path.Combine(userFSX, "EXE.xml")))
