@@ -334,7 +334,7 @@ Partial Public Class FSXSave_Form
         WriteLog("Exception received: " + data.dwException.ToString)
     End Sub
 
-    Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub FSXSave_Form_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         closeConnection()
     End Sub
 
