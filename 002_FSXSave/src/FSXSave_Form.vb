@@ -279,17 +279,17 @@ Partial Public Class FSXSave_Form
 
         WriteLog(data.uGroupID.ToString + " " + data.uEventID.ToString)
 
-        If data.uEventID = 0 Then
+        If data.uEventID = MES_EVENT_SYSTEM.PAUSED Then
             tmrFSXSave.Stop()
         End If
 
-        If data.uEventID = 1 Then
+        If data.uEventID = MES_EVENT_SYSTEM.UNPAUSED Then
             tmrFSXSave.Start()
         End If
 
         ' The options submenu shares event ID 1 with UNPAUSED, so dwData, the value 54322 given to
         ' MenuAddSubItem, tells the two apart. A menu click also runs the Start above.
-        If data.uEventID = 1 AndAlso data.dwData = 54322 Then
+        If data.uEventID = EVENT_ID.EVENT_SUB_MENU_ONE AndAlso data.dwData = 54322 Then
             Dim frmOptions As New Options
             frmOptions.ShowDialog()
 
