@@ -78,7 +78,7 @@ Partial Public Class FSXSave_Form
             Catch ex As Exception
 
 #If DEBUG Then
-                Console.WriteLine(ex.Message + vbCrLf + vbCrLf + ex.StackTrace.ToString())
+                Console.WriteLine(ex.Message + vbCrLf + vbCrLf + ex.StackTrace)
 #End If
                 Return False
             End Try
@@ -191,7 +191,7 @@ Partial Public Class FSXSave_Form
             log.Delete()
             log.Create().Dispose()
 
-            fsxsw = New StreamWriter(log.FullName.ToString, True)
+            fsxsw = New StreamWriter(log.FullName, True)
 
             ' Update log
             For Each line As String In LogEntries
@@ -213,7 +213,7 @@ Partial Public Class FSXSave_Form
 
                 ' The writer is opened and closed for each message, so no handle is held between
                 ' writes.
-                fsxsw = New StreamWriter(log.FullName.ToString, True)
+                fsxsw = New StreamWriter(log.FullName, True)
                 fsxsw.WriteLine(Now.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture) + ": " + Message)
                 fsxsw.Close()
                 fsxsw.Dispose()
@@ -251,7 +251,7 @@ Partial Public Class FSXSave_Form
             ' limit of 10 with 12 saves deletes three and leaves nine.
             While CurrentSaves.Count <> (MaxNumberOfSaves - 1)
                 ' Delete the oldest file
-                Dim fiToDelete As FileInfo = New FileInfo(CType(CurrentSaves(0), FileInfo).FullName)
+                Dim fiToDelete As FileInfo = CType(CurrentSaves(0), FileInfo)
 
                 Try
                     File.Delete(fiToDelete.FullName)
